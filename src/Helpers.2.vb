@@ -12,7 +12,7 @@ Imports System.Windows.Input
 
 Imports System.Net.Http
 
-Module Helpers
+Partial Module Helpers
 
     Public debugMode As Boolean = True
     Private urlVE As String = "https://infraestructura.afip.gob.ar/ve-ws/services/veconsumer?wsdl"
@@ -219,12 +219,6 @@ Module Helpers
         Catch ex As Exception
             MainWindow.frm.mostrarEstado("Error actualizando comunicaciones", False)
         End Try
-
-    End Sub
-
-    Public Sub consoleDebug(output As String)
-
-        Dim mw As New MainWindow()
 
     End Sub
 

@@ -38,6 +38,7 @@ Public Class Splash
     End Sub
 
     Private Sub Splash_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        tbVersion.Content = "Versión " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
         If isSplash Then
             btnCerrar.IsEnabled = False
             btnCerrar.Visibility = Visibility.Hidden
