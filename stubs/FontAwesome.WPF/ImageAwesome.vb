@@ -18,7 +18,12 @@ Public Class ImageAwesome
 
     Public Shared ReadOnly IconProperty As DependencyProperty =
         DependencyProperty.Register("Icon", GetType(FontAwesomeIcon), GetType(ImageAwesome),
-                                    New PropertyMetadata(FontAwesomeIcon.Eye, AddressOf IconChanged))
+                                    New PropertyMetadata(FontAwesomeIcon.Eye))
+
+    ' Eye is the only icon, and the default: setting Icon="Eye" raises no change, so it is drawn here.
+    Public Sub New()
+        Source = New DrawingImage(New GeometryDrawing(Brushes.Black, Nothing, ojo))
+    End Sub
 
     Public Property Icon As FontAwesomeIcon
         Get
@@ -28,9 +33,5 @@ Public Class ImageAwesome
             SetValue(IconProperty, value)
         End Set
     End Property
-
-    Private Shared Sub IconChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        CType(d, ImageAwesome).Source = New DrawingImage(New GeometryDrawing(Brushes.Black, Nothing, ojo))
-    End Sub
 
 End Class
