@@ -47,6 +47,8 @@ Public Class AgregarContribuyente
             End Using
         Catch ex As SqliteException
             consoleDebug($"Error: {ex.Message}")
+            MessageBox.Show("No se pudo guardar el contribuyente", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            Exit Sub
         End Try
 
         desde = Date.Now.ToString("yyyy-MM-dd")
@@ -66,6 +68,7 @@ Public Class AgregarContribuyente
         Dim rgx As New Regex("[0-9]")
         If (e.DataObject.GetDataPresent(GetType(String))) Then
             Dim text As String = CStr(e.DataObject.GetData(GetType(String)))
+            tbCuit.SelectedText = ""
             For Each m As Match In Regex.Matches(text, "[0-9]")
                 tbCuit.Text &= m.Value
             Next

@@ -49,6 +49,8 @@ Public Class ConfigurarContribuyente
             End Using
         Catch e1 As SqliteException
             Helpers.consoleDebug(String.Format("Error: {0}", e1.Message))
+            MessageBox.Show("No se pudo guardar el contribuyente", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            Exit Sub
         End Try
 
         Dim fechaHasta As String = Date.Now.ToString("yyyy-MM-dd")
@@ -70,6 +72,7 @@ Public Class ConfigurarContribuyente
         Dim txtData As String
         If e.DataObject.GetDataPresent(GetType(System.String)) Then
             txtData = CStr(e.DataObject.GetData(GetType(System.String)))
+            tbCuit.SelectedText = ""
             For Each item As Match In Regex.Matches(txtData, "[0-9]")
                 tbCuit.Text = tbCuit.Text & item.Value
             Next

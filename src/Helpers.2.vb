@@ -68,7 +68,9 @@ Partial Module Helpers
             For i As Integer = 0 To lista.Count - 1
                 Dim simple As XmlNode = lista.Item(i)
 
-                pubscodigo = simple("sistemaPublicador").InnerText
+                ' Cleaned as ActualizarComunicaciones cleans the notices' publisher code, so the
+                ' two join.
+                pubscodigo = Trim(simple("sistemaPublicador").InnerText).Replace(vbCrLf, "").Replace(vbCr, "")
                 pubsdesc = simple("sistemaPublicadorDesc").InnerText
 
                 ' The same publisher code can appear in many notices. Only the first description
@@ -258,7 +260,7 @@ Partial Module Helpers
 
                 Dim veresp As VEMultipartResponse = Await VEConsumerMultipart(doc)
 
-                If veresp.XMLDoc.GetElementsByTagName("mensaje") IsNot Nothing Then
+                If veresp.XMLDoc IsNot Nothing AndAlso veresp.XMLDoc.GetElementsByTagName("mensaje").Count > 0 Then
 
                     Dim sql As String
 
@@ -619,21 +621,26 @@ Partial Module Helpers
                         Dim pagina As Integer
                         pagina = 1
 
-                        ' Requests pages from 1 upward and stops when the page just fetched equals
+                        ' Requests pages from 1 upward and stops when the page just fetched reaches
                         ' totalPaginas. With three pages, the service is called with pagina 1, 2
-                        ' and 3.
+                        ' and 3; with none, only with pagina 1. A fault or a failed call ends this
+                        ' taxpayer's pages, and the next taxpayer follows.
                         Do
                             '-- Invocacion al web service
                             doc.SelectSingleNode("//pagina").InnerText = pagina
                             Dim res As XmlDocument
                             res = Await VEConsumer(doc)
+                            If res Is Nothing OrElse res.SelectSingleNode("//totalPaginas") Is Nothing Then
+                                MainWindow.frm.mostrarEstado("Error obteniendo comunicaciones de la CUIT " + cuit, False)
+                                Exit Do
+                            End If
                             ' Publishers are stored before the notices on each page. The tree
                             ' query joins mensajes_encabezado to publicadores with an INNER JOIN,
                             ' so a notice whose publisher code is missing there does not appear
                             ' under its taxpayer.
                             ActualizarSistemasPublicadores(res, conn)
                             ActualizarComunicaciones(res, conn, cuit)
-                            If CInt(res.SelectSingleNode("//totalPaginas").InnerText) = pagina Then
+                            If CInt(res.SelectSingleNode("//totalPaginas").InnerText) <= pagina Then
                                 Exit Do
                             End If
                             pagina += 1
