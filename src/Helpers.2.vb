@@ -630,7 +630,8 @@ Partial Module Helpers
                             doc.SelectSingleNode("//pagina").InnerText = pagina
                             Dim res As XmlDocument
                             res = Await VEConsumer(doc)
-                            If res Is Nothing OrElse res.SelectSingleNode("//totalPaginas") Is Nothing Then
+                            Dim totalPaginas As XmlNode = res?.SelectSingleNode("//totalPaginas")
+                            If totalPaginas Is Nothing Then
                                 MainWindow.frm.mostrarEstado("Error obteniendo comunicaciones de la CUIT " + cuit, False)
                                 Exit Do
                             End If
@@ -640,7 +641,7 @@ Partial Module Helpers
                             ' under its taxpayer.
                             ActualizarSistemasPublicadores(res, conn)
                             ActualizarComunicaciones(res, conn, cuit)
-                            If CInt(res.SelectSingleNode("//totalPaginas").InnerText) <= pagina Then
+                            If CInt(totalPaginas.InnerText) <= pagina Then
                                 Exit Do
                             End If
                             pagina += 1
