@@ -1,5 +1,3 @@
-Imports System.Runtime.CompilerServices
-Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports System.Windows
 Imports Microsoft.Data.Sqlite
@@ -8,8 +6,6 @@ Public Class AgregarContribuyente
     Dim pwdValue As String = ""
     Dim conn As SqliteConnection
     Private Sub btnGuardar_Click(sender As Object, e As RoutedEventArgs) Handles btnGuardar.Click
-        Dim loginTicket As New WSAALoginTicket
-        Dim result As New WSAAResult
         Dim desde As String
         Dim hasta As String
         If Len(tbCuit.Text) <> 11 Then
@@ -51,9 +47,9 @@ Public Class AgregarContribuyente
             Exit Sub
         End Try
 
-        desde = Date.Now.ToString("yyyy-MM-dd")
-        hasta = Date.Now.AddDays(-359).ToString("yyyy-MM-dd")
-        ObtenerComunicaciones("", "", tbCuit.Text, hasta, desde, 0, 0, conn)
+        hasta = Date.Now.ToString("yyyy-MM-dd")
+        desde = Date.Now.AddDays(-359).ToString("yyyy-MM-dd")
+        ObtenerComunicaciones("", "", tbCuit.Text, desde, hasta, 0, 0, conn)
         ActualizarVistas()
         Me.DialogResult = True
         Me.Close()
@@ -65,7 +61,6 @@ Public Class AgregarContribuyente
     End Sub
 
     Private Sub TextBoxPasting(sender As Object, e As DataObjectPastingEventArgs)
-        Dim rgx As New Regex("[0-9]")
         If (e.DataObject.GetDataPresent(GetType(String))) Then
             Dim text As String = CStr(e.DataObject.GetData(GetType(String)))
             tbCuit.SelectedText = ""

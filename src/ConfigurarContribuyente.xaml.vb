@@ -10,9 +10,6 @@ Public Class ConfigurarContribuyente
     Dim conn As SqliteConnection
 
     Private Sub btnGuardar_Click(sender As Object, e As RoutedEventArgs) Handles btnGuardar.Click
-        Dim token As New WSAALoginTicket
-        Dim result As New WSAAResult
-
         If Len(tbCuit.Text) <> 11 Then
             MessageBox.Show("La CUIT debe tener una longitud de 11 dígitos", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
@@ -59,7 +56,6 @@ Public Class ConfigurarContribuyente
         Helpers.ActualizarVistas()
         Me.DialogResult = True
         Me.Close()
-        Exit Sub
     End Sub
 
     Private Sub NumberValidationTextBox(ByVal sender As Object, ByVal e As TextCompositionEventArgs)
@@ -68,7 +64,6 @@ Public Class ConfigurarContribuyente
     End Sub
 
     Private Sub TextBoxPasting(ByVal sender As Object, ByVal e As DataObjectPastingEventArgs)
-        Dim rgx As New Regex("[0-9]")
         Dim txtData As String
         If e.DataObject.GetDataPresent(GetType(System.String)) Then
             txtData = CStr(e.DataObject.GetData(GetType(System.String)))
@@ -96,10 +91,9 @@ Public Class ConfigurarContribuyente
     Private Sub btnCancelar_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelar.Click
         Me.DialogResult = False
         Me.Close()
-        Exit Sub
     End Sub
 
-    Private Sub AgregarContribuyente_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
+    Private Sub ConfigurarContribuyente_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
 
     End Sub
 End Class
