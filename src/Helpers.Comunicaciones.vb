@@ -2,10 +2,8 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 
 Imports HttpMultipartParser
-Imports System.Windows.Media.Animation
 Imports Microsoft.Data.Sqlite
 Imports System.Xml
-Imports System.Reflection.Metadata.Ecma335
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
@@ -90,8 +88,6 @@ Partial Module Helpers
             Next
 
             '-- Actualizar DB con los publicadores nuevos
-            Dim cont As Integer
-            cont = 0
             For Each pid2 In pubsNuevos.Keys.ToList()
                 sql = "INSERT INTO publicadores (codigo, nombre) VALUES (@codigo, @nombre)"
                 Using command As SqliteCommand = New SqliteCommand(sql, conn)
@@ -99,7 +95,6 @@ Partial Module Helpers
                     command.Parameters.AddWithValue("@nombre", pubsNuevos(pid2))
                     command.ExecuteNonQuery()
                 End Using
-                cont += 1
             Next
 
             MainWindow.frm.mostrarEstado("", False)
@@ -132,7 +127,6 @@ Partial Module Helpers
             Dim pubfec, pubid As Long
             Dim pubprio, pubest As Byte
             Dim pubadj As String
-            Dim cont As Integer
             ultimoid = 0
 
             sql = "SELECT ultimoid  FROM contribuyentes WHERE cuit=@cuit"
@@ -155,12 +149,10 @@ Partial Module Helpers
                 command.Parameters.AddWithValue("@cuit", cuit)
                 Using rdr As SqliteDataReader = command.ExecuteReader()
                     While rdr.Read()
-                        ids.Add(CStr(rdr("identificador").ToString()))
+                        ids.Add(rdr("identificador").ToString())
                     End While
                 End Using
             End Using
-
-            cont = 0
 
             lista = SourceXML.GetElementsByTagName("ns4:ComunicacionSimplificada")
 
@@ -202,8 +194,6 @@ Partial Module Helpers
                     If pubid > ultimoidNuevo Then
                         ultimoidNuevo = pubid
                     End If
-
-                    cont += 1
 
                 End If
             Next
@@ -250,10 +240,6 @@ Partial Module Helpers
                 '' Se solicita el contenido del mensaje
                 Dim doc As XmlDocument = New XmlDocument()
                 doc.LoadXml(VEConsumerSOAPTemplate)
-                Dim nsmanager As XmlNamespaceManager = New XmlNamespaceManager(doc.NameTable)
-                nsmanager.AddNamespace("soap", "http://www.w3.org/2003/05/soap-envelope")
-                nsmanager.AddNamespace("typ", "http://ve.tecno.afip.gov.ar/domain/service/ws/types")
-                nsmanager.AddNamespace("typ1", "http://core.tecno.afip.gov.ar/model/ws/types")
 
                 Dim nodoId As XmlNode = doc.SelectSingleNode("//idComunicacion")
                 nodoId.InnerText = id
@@ -344,7 +330,6 @@ Partial Module Helpers
 
                 '-- Identificacion de archivos adjuntos
                 Dim listaAdj As XmlNodeList = VeDoc.GetElementsByTagName("ns4:adjunto")
-                contenidoind = 0
                 For i As Integer = 0 To listaAdj.Count - 1
                     Dim nodo As XmlNode = listaAdj.Item(i)
                     veresp.addArchivo(nodo("filename").InnerText)
@@ -407,7 +392,7 @@ Partial Module Helpers
         '-- ******************** CONTRIBUYENTES
         Dim sSQL As String
 
-        Dim conn = New SqliteConnection()
+        Dim conn As SqliteConnection
 
         ' The first open window is taken to be the main window.
         Dim mWindow As MainWindow = Application.Current.Windows(0)
@@ -487,7 +472,7 @@ Partial Module Helpers
                             Dim sSQL2 As String
                             sSQL2 = "SELECT DISTINCT me.publicador AS codigo, pu.nombre AS nombre FROM 'mensajes_encabezado' AS me INNER JOIN 'publicadores' AS pu ON me.publicador=pu.codigo WHERE me.cuit=@cuit"
                             Using command2 As SqliteCommand = New SqliteCommand(sSQL2, conn)
-                                command2.Parameters.AddWithValue("@cuit", CStr(ctCUIT))
+                                command2.Parameters.AddWithValue("@cuit", ctCUIT)
                                 Using dr2 = Await command2.ExecuteReaderAsync()
                                     While dr2.Read()
                                         Dim tvItemPub As New TreeViewItem()
@@ -554,15 +539,9 @@ Partial Module Helpers
                     cuitsActivas.Add(cuitContrib, idDesde)
                 End If
 
-                For Each cuitS As String In cuitsActivas.Keys.ToList
+                For Each cuit As String In cuitsActivas.Keys.ToList
 
-                    Dim cuit As String
-                    cuit = cuitS
-
-                    Dim tokens As List(Of String)
                     Dim ts As TokenSign = Nothing
-
-                    tokens = New List(Of String)
 
                     '-- Obtencion del token y sign
                     ts = Await GestionarTS(token, sign, cuit, conn)
@@ -578,9 +557,6 @@ Partial Module Helpers
                         '' Se solicita el contenido del mensaje
                         Dim doc As XmlDocument = New XmlDocument()
                         doc.LoadXml(VEConsumerSOAPTemplate)
-                        Dim nsmanager As XmlNamespaceManager = New XmlNamespaceManager(doc.NameTable)
-                        nsmanager.AddNamespace("soap", "http://www.w3.org/2003/05/soap-envelope")
-                        nsmanager.AddNamespace("typ", "http://ve.tecno.afip.gov.ar/domain/service/ws/types")
 
                         Dim prefs As XmlNode = doc.SelectSingleNode("//filter")
 
@@ -699,10 +675,6 @@ Partial Module Helpers
                     '' Se solicita el contenido del mensaje
                     Dim doc As XmlDocument = New XmlDocument()
                     doc.LoadXml(VEConsumerSOAPTemplateEstado)
-                    Dim nsmanager As XmlNamespaceManager = New XmlNamespaceManager(doc.NameTable)
-                    nsmanager.AddNamespace("soap", "http://www.w3.org/2003/05/soap-envelope")
-                    nsmanager.AddNamespace("typ", "http://ve.tecno.afip.gov.ar/domain/service/ws/types")
-                    nsmanager.AddNamespace("typ1", "http://core.tecno.afip.gov.ar/model/ws/types")
 
                     Dim res As XmlDocument
                     res = Await VEConsumer(doc)

@@ -1,8 +1,3 @@
-Imports System.Security.Cryptography.Pkcs
-Imports System.Security.Cryptography.X509Certificates
-Imports System.Text.Json
-
-
 Partial Public Module Helpers
 
     Sub consoleDebug(s As String)
