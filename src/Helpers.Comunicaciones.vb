@@ -649,7 +649,7 @@ Partial Module Helpers
             Dim ctPath As String = ""
             Dim ctPwd As String = ""
             Dim wsaa As New WSAALoginTicket
-            Dim patrns As New WSAAResult
+            Dim wsaaResult As New WSAAResult
 
             ' A non-empty token is used as given, together with sign, without checking it against
             ' the service. An empty token means stored credentials are looked up, checked, and
@@ -705,15 +705,15 @@ Partial Module Helpers
                     End Using
 
                     '-- Acceso al web service
-                    patrns = Await wsaa.GetTicket(ctPath, ctPwd, "veconsumerws")
+                    wsaaResult = Await wsaa.GetTicket(ctPath, ctPwd, "veconsumerws")
 
                     ' A non-zero result code or an empty token shows the service's message and
                     ' returns Nothing. Callers skip that taxpayer.
-                    If (patrns.ResultCode <> "0") Or (patrns.Token = "") Then
-                        MessageBox.Show(patrns.ResultMessage, "No se pudieron descargar las comunicaciones", MessageBoxButton.OK, MessageBoxImage.Error)
+                    If (wsaaResult.ResultCode <> "0") Or (wsaaResult.Token = "") Then
+                        MessageBox.Show(wsaaResult.ResultMessage, "No se pudieron descargar las comunicaciones", MessageBoxButton.OK, MessageBoxImage.Error)
                         Return Nothing
                     Else
-                        ts = New TokenSign(patrns.Token, patrns.Sign)
+                        ts = New TokenSign(wsaaResult.Token, wsaaResult.Sign)
                         '-- informacion de token y sign
                         Dim sSQL2 As String
                         ' ON CONFLICT(cuit) needs a unique index or primary key on
