@@ -558,40 +558,40 @@ Partial Module Helpers
                         Dim doc As XmlDocument = New XmlDocument()
                         doc.LoadXml(VEConsumerSOAPTemplate)
 
-                        Dim prefs As XmlNode = doc.SelectSingleNode("//filter")
+                        Dim filtro As XmlNode = doc.SelectSingleNode("//filter")
 
                         '-- Se definen los filtros en el mensaje
-                        Dim hijoFechasHoras As XmlNode
+                        Dim hijoFiltro As XmlNode
 
                         If fechaDesde <> "" Then
-                            hijoFechasHoras = doc.CreateElement("fechaDesde")
-                            hijoFechasHoras.InnerText = fechaDesde
-                            prefs.AppendChild(hijoFechasHoras)
+                            hijoFiltro = doc.CreateElement("fechaDesde")
+                            hijoFiltro.InnerText = fechaDesde
+                            filtro.AppendChild(hijoFiltro)
                         End If
 
                         If fechaHasta <> "" Then
-                            hijoFechasHoras = doc.CreateElement("fechaHasta")
-                            hijoFechasHoras.InnerText = fechaHasta
-                            prefs.AppendChild(hijoFechasHoras)
+                            hijoFiltro = doc.CreateElement("fechaHasta")
+                            hijoFiltro.InnerText = fechaHasta
+                            filtro.AppendChild(hijoFiltro)
                         End If
 
                         ' A non-zero idDesde applies to every taxpayer, even when all of them are
                         ' processed. Zero falls back to each taxpayer's own value in cuitsActivas,
                         ' which is its stored ultimoid when cuitContrib is "*".
                         If idDesde <> 0 Then
-                            hijoFechasHoras = doc.CreateElement("comunicacionIdDesde")
-                            hijoFechasHoras.InnerText = idDesde
-                            prefs.AppendChild(hijoFechasHoras)
+                            hijoFiltro = doc.CreateElement("comunicacionIdDesde")
+                            hijoFiltro.InnerText = idDesde
+                            filtro.AppendChild(hijoFiltro)
                         Else
-                            hijoFechasHoras = doc.CreateElement("comunicacionIdDesde")
-                            hijoFechasHoras.InnerText = cuitsActivas.Item(cuit)
-                            prefs.AppendChild(hijoFechasHoras)
+                            hijoFiltro = doc.CreateElement("comunicacionIdDesde")
+                            hijoFiltro.InnerText = cuitsActivas.Item(cuit)
+                            filtro.AppendChild(hijoFiltro)
                         End If
 
                         If idHasta <> 0 Then
-                            hijoFechasHoras = doc.CreateElement("comunicacionIdHasta")
-                            hijoFechasHoras.InnerText = idHasta
-                            prefs.AppendChild(hijoFechasHoras)
+                            hijoFiltro = doc.CreateElement("comunicacionIdHasta")
+                            hijoFiltro.InnerText = idHasta
+                            filtro.AppendChild(hijoFiltro)
                         End If
 
                         Dim pagina As Integer
